@@ -417,7 +417,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
         Dim BlockFrom As Date
         Dim BlockTo As Date
         Dim GenFunction As New GenFunction
-        Dim Duration As Integer = 0
+        Dim Duration As Double = 0
         Dim dt As DataTable
         Dim Values As String = ""
 
