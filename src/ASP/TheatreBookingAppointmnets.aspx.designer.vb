@@ -102,7 +102,7 @@ Namespace ASP
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    <script type=""text/javascript"" src=""../jqueryui/js/Consultation.js""></script>" & vbCrLf & "    <script type=""text/javascript"" src=""../jqueryui/js/jquery.dataTables.js""></script>" & vbCrLf & "    "))
             blueStyleLink = __BuildControl__control8()
             parser.AddParsedSubObject(blueStyleLink)
-            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 51, True))
+            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 4038, True))
             Return headControl
         End Function
 
@@ -148,7 +148,7 @@ Namespace ASP
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    "))
             allOutletInput = __BuildControlhidAlloutlet()
             parser.AddParsedSubObject(allOutletInput)
-            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(51, 43, True))
+            parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(4038, 301, True))
             remarkNeededInput = __BuildControlhidRemarkNeeded()
             parser.AddParsedSubObject(remarkNeededInput)
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    <div id=""divResources"" class=""Error"" style=""display: none; font-weight: bold;"">" & vbCrLf & "    </div>" & vbCrLf & "    <div id=""divErrorMessage"" style="""">" & vbCrLf & "    </div>" & vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf))
