@@ -6,7 +6,7 @@ Namespace Cylaza.Mediware.CAS.Domain
     ''' <summary>The theatre booking board's reads and writes, on the database named TheatreDB in web.config.</summary>
     Public Class TheaterBLL
 
-        ' A booking's columns as the board reads them; b is theatre_booking, t its table.
+        ' A booking's columns as the board reads them: b is the booking, t its table, h its theatre, p its patient.
         Private Const BookingColumns As String =
             "SELECT b.*, t.th_code, (extract(hour FROM b.tbd_date) + extract(minute FROM b.tbd_date) / 60.0)::float8 AS sthour, " &
             "(extract(epoch FROM b.tbd_enddate - b.tbd_date) / 3600.0)::float8 AS thn_hours, (extract(epoch FROM b.tbd_enddate - b.tbd_date) / 3600.0)::float8 AS duration, " &
@@ -23,16 +23,28 @@ Namespace Cylaza.Mediware.CAS.Domain
             Return objCon
         End Function
 
-        ''' <summary>Runs sSql with its parameters given as name, value, name, value...</summary>
+        ''' <summary>A command for sSql with its parameters given as name, value, name, value...</summary>
+        Private Shared Function NewCommand(ByVal objCon As NpgsqlConnection, ByVal sSql As String, ByVal params() As Object) As NpgsqlCommand
+            Dim objCmd As New NpgsqlCommand(sSql, objCon)
+            For i As Integer = 0 To params.Length - 1 Step 2
+                objCmd.Parameters.AddWithValue(params(i), params(i + 1))
+            Next
+            Return objCmd
+        End Function
+
         Private Shared Function GetTable(ByVal sSql As String, ParamArray params() As Object) As DataTable
             Dim dt As New DataTable
-            Using objCon = OpenConnection(), objCmd As New NpgsqlCommand(sSql, objCon)
-                For i As Integer = 0 To params.Length - 1 Step 2
-                    objCmd.Parameters.AddWithValue(params(i), params(i + 1))
-                Next
+            Using objCon = OpenConnection(), objCmd = NewCommand(objCon, sSql, params)
                 dt.Load(objCmd.ExecuteReader())
             End Using
             Return dt
+        End Function
+
+        ''' <summary>Runs sSql and gives the number of rows it changed.</summary>
+        Private Shared Function Execute(ByVal sSql As String, ParamArray params() As Object) As Integer
+            Using objCon = OpenConnection(), objCmd = NewCommand(objCon, sSql, params)
+                Return objCmd.ExecuteNonQuery()
+            End Using
         End Function
 
         Private Shared Function GetValue(ByVal sSql As String, ParamArray params() As Object) As Object
@@ -82,13 +94,8 @@ Namespace Cylaza.Mediware.CAS.Domain
 
         ''' <summary>True when the booking was cancelled, False when there was none to cancel.</summary>
         Public Function CancelBooking(ByVal BookSlno As String, ByVal Remark As String, ByVal User As String) As Object
-            Using objCon = OpenConnection(), objCmd As New NpgsqlCommand("UPDATE theatre_booking SET tbc_status = 'CAN', tbc_cancelremark = @remark, tbc_cancelledby = @user, tbd_cancelledon = now() " &
-                                                                         "WHERE tb_slno = @slno AND tbc_status <> 'CAN'", objCon)
-                objCmd.Parameters.AddWithValue("slno", CInt(BookSlno))
-                objCmd.Parameters.AddWithValue("remark", If(Remark, ""))
-                objCmd.Parameters.AddWithValue("user", If(User, ""))
-                Return objCmd.ExecuteNonQuery() > 0
-            End Using
+            Return Execute("UPDATE theatre_booking SET tbc_status = 'CAN', tbc_cancelremark = @remark, tbc_cancelledby = @user, tbd_cancelledon = now() " &
+                           "WHERE tb_slno = @slno AND tbc_status <> 'CAN'", "slno", CInt(BookSlno), "remark", If(Remark, ""), "user", If(User, "")) > 0
         End Function
 
         ''' <summary>The bookings in sValues, a quoted list such as '12','13', with their Duration in hours. The page passes three empty filters after HoCode; they narrow nothing.</summary>
@@ -98,8 +105,9 @@ Namespace Cylaza.Mediware.CAS.Domain
             For Each sValue As String In sValues.Split(","c)
                 sValue = sValue.Trim
                 If sValue.Length >= 2 AndAlso sValue.StartsWith("'") AndAlso sValue.EndsWith("'") Then sValue = sValue.Substring(1, sValue.Length - 2).Replace("''", "'")
-                lstNames.Add("@v" & lstNames.Count)
-                lstParams.AddRange({"v" & (lstNames.Count - 1), sValue})
+                Dim sName As String = "v" & lstNames.Count
+                lstNames.Add("@" & sName)
+                lstParams.AddRange({sName, sValue})
             Next
             Return GetTable(BookingColumns & "WHERE h.mh_code = @ho AND b.tb_slno::text IN (" & String.Join(", ", lstNames) & ")", lstParams.ToArray)
         End Function
@@ -125,16 +133,9 @@ Namespace Cylaza.Mediware.CAS.Domain
 
         ''' <summary>Moves the booking to the DTO's table, start and end, keeping the remark and user of the move.</summary>
         Public Function RescheduleAppointment(ByVal objDto As TheatreBlockDTO, ByVal dFrom As Date, ByVal OldSlno As String) As Object
-            Using objCon = OpenConnection(), objCmd As New NpgsqlCommand("UPDATE theatre_booking SET ot_code = @ot, tbd_date = @from, tbd_enddate = @to, tbc_moveremark = @remark, tbc_movedby = @user, tbd_movedon = now() " &
-                                                                         "WHERE tb_slno = @slno AND tbc_status <> 'CAN'", objCon)
-                objCmd.Parameters.AddWithValue("ot", objDto.TabCode)
-                objCmd.Parameters.AddWithValue("from", dFrom)
-                objCmd.Parameters.AddWithValue("to", objDto.BkTo)
-                objCmd.Parameters.AddWithValue("remark", If(objDto.Remark, ""))
-                objCmd.Parameters.AddWithValue("user", If(objDto.UserCode, ""))
-                objCmd.Parameters.AddWithValue("slno", CInt(OldSlno))
-                Return objCmd.ExecuteNonQuery() > 0
-            End Using
+            Return Execute("UPDATE theatre_booking SET ot_code = @ot, tbd_date = @from, tbd_enddate = @to, tbc_moveremark = @remark, tbc_movedby = @user, tbd_movedon = now() " &
+                           "WHERE tb_slno = @slno AND tbc_status <> 'CAN'", "ot", objDto.TabCode, "from", dFrom, "to", objDto.BkTo,
+                           "remark", If(objDto.Remark, ""), "user", If(objDto.UserCode, ""), "slno", CInt(OldSlno)) > 0
         End Function
 
         ''' <summary>True when every resource of the booking is free for its length from dFrom; otherwise the resources that another booking holds then.</summary>
