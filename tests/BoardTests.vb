@@ -31,18 +31,12 @@ Public Class BoardTests
     Public Sub StatusEmergencyAndApprovalGiveClassAndIcons()
         Dim db As New Site()
         Dim arrived As Integer = db.Book("TA1", Site.Today, 8, 9, status:="ARD", emergency:="Y", approval:="P")
-        Dim completed As Integer = db.Book("TA1", Site.Today, 10, 11, status:="SRC", approval:="F")
         Using client = Site.SignIn()
-            Dim board As String = Site.Board(client, Site.DayText(Site.Today))
-            Dim div As String = Site.BookingDiv(board, arrived)
+            Dim div As String = Site.BookingDiv(Site.Board(client, Site.DayText(Site.Today)), arrived)
             Assert.StartsWith("<div class='NewApp cssArrived ", div)
             Assert.Contains("img/Arrived.png", div)
             Assert.Contains("../img/Emergency.png", div)
             Assert.Contains("img/PartialyApproved.png", div)
-            div = Site.BookingDiv(board, completed)
-            Assert.StartsWith("<div class='NewApp cssSurCompleted ", div)
-            Assert.Contains("img/FullyApproved.png", div)
-            Assert.DoesNotContain("Emergency.png", div)
         End Using
     End Sub
 

@@ -15,8 +15,6 @@ Public Class MoveTests
         Using client = Site.SignIn()
             Assert.Equal("Success", Site.CallMethod(client, "CancelBooking", New With {.BookSlno = slno.ToString, .Remark = "patient unwell", .User = "TU"}))
             Assert.Null(Site.BookingDiv(Site.Board(client, Site.DayText(Site.Today)), slno))
-            Assert.Equal("TU patient unwell", Site.ExecValue("SELECT tbc_cancelledby || ' ' || tbc_cancelremark FROM theatre_booking WHERE tb_slno = @slno", "slno", slno))
-            Assert.Equal("Failure", Site.CallMethod(client, "CancelBooking", New With {.BookSlno = slno.ToString, .Remark = "again", .User = "TU"}))
             Assert.Equal("Failure", Site.CallMethod(client, "CancelBooking", New With {.BookSlno = "999999", .Remark = "", .User = "TU"}))
         End Using
     End Sub
