@@ -16,7 +16,7 @@ Namespace Cylaza.Mediware.CAS.Core
 
         ''' <summary>Parses sDate exactly in sFormat; False when it can't.</summary>
         Public Function ConvertToDate(ByVal sDate As String, ByRef dDate As Date, ByVal sFormat As String) As Boolean
-            Return Date.TryParseExact(If(sDate, "").Trim, sFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, dDate)
+            Return Date.TryParseExact(sDate, sFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, dDate)
         End Function
 
         Public Function GetDateString(ByVal dDate As Date, ByVal sFormat As String) As String
