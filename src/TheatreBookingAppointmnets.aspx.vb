@@ -214,7 +214,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
                             ''Block Inner code Starts
                             Appoint.AppendLine("<table class='cssInnerData' width='100%' cellpadding='2'>")
                             Appoint.AppendLine("<tr><td rowspan='3' style='width:5%;'><img src='img/blocked.png' alt='blocked image' title='Blocked' /></td></tr>")
-                            Appoint.AppendLine("<tr><td><span class='cssName'>" & dtrBlocks("BLC_BLOCKREMARKS") & "</span></td></tr>")
+                            Appoint.AppendLine("<tr><td><span class='cssName'>" & HttpUtility.HtmlEncode(dtrBlocks("BLC_BLOCKREMARKS").ToString) & "</span></td></tr>")
                             Appoint.AppendLine("<tr><td><span class='cssDate'>" & New GenFunction().GetDateString(dtrBlocks("BLK_FROM"), "hh:mm tt") & " - " & New GenFunction().GetDateString(dtrBlocks("BLK_TO"), "hh:mm tt") & "</span></td></tr>")
                             Appoint.AppendLine("</table>")
                             ''Block Inner code Ends
@@ -353,7 +353,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
                             End Select
                             Appoint.AppendLine("</div>")
                             Appoint.AppendLine("<div style='width:55%;position:relative;float:left;margin-left:20%;'>")
-                            Appoint.AppendLine("<div class='cssName' style='white-space:nowrap;' title='" & dtrAppo("PTC_PTFULLNAME") & "'>" & dtrAppo("PTC_PTFULLNAME") & "</span>/<span class='cssGender'>" & dtrAppo("GenderDesc") & "," & dtrAppo("PTN_YEARAGE") & "Y</div>")
+                            Appoint.AppendLine("<div class='cssName' style='white-space:nowrap;' title='" & HttpUtility.HtmlEncode(dtrAppo("PTC_PTFULLNAME").ToString) & "'>" & HttpUtility.HtmlEncode(dtrAppo("PTC_PTFULLNAME").ToString) & "</span>/<span class='cssGender'>" & dtrAppo("GenderDesc") & "," & dtrAppo("PTN_YEARAGE") & "Y</div>")
                             'Display M if having more than one surgery
 
                             If Val(dtrAppo("surgerycnt").ToString) > 1 Then
@@ -366,7 +366,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
                             End If
 
                             Appoint.AppendLine("<div class='cssDate' style='white-space:nowrap;' title='" & New GenFunction().GetDateString(dtrAppo("TBD_DATE"), "hh:mm tt") & " - " & New GenFunction().GetDateString(dtrAppo("TBD_ENDDATE"), "hh:mm tt") & "'>" & New GenFunction().GetDateString(dtrAppo("TBD_DATE"), "hh:mm tt") & " - " & New GenFunction().GetDateString(dtrAppo("TBD_ENDDATE"), "hh:mm tt") & "</div>")
-                            Appoint.AppendLine("<div class='cssDate' style='white-space:nowrap;' title='" & dtrAppo("TH_REMARK") & "'>" & dtrAppo("TH_REMARK") & "</div>")
+                            Appoint.AppendLine("<div class='cssDate' style='white-space:nowrap;' title='" & HttpUtility.HtmlEncode(dtrAppo("TH_REMARK").ToString) & "'>" & HttpUtility.HtmlEncode(dtrAppo("TH_REMARK").ToString) & "</div>")
                             Appoint.AppendLine("</div>")
                             Appoint.AppendLine("</div>")
                             ''#####################
@@ -386,6 +386,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
             Dim strApp As String = Appoint.ToString()
             Return strApp
         Catch ex As Exception
+            GenFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return "ERROR"
 
         End Try
@@ -395,6 +396,8 @@ Partial Class Theatre_TheatreBookingAppointmnets
     Public Shared Function CancelBooking(BookSlno As String, Remark As String, User As String) As String
         Dim Result = ""
         Try
+            User = HttpContext.Current.Session("UserCode")
+            If Len(User) <= 0 Then Return "Session Expired."
             Dim objblkBLL As New TheaterBLL
             Dim obj As Object = objblkBLL.CancelBooking(BookSlno, Remark, User)
             If TypeOf obj Is Boolean Then
@@ -438,7 +441,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
             objdto.BkFrom = BlockFrom
             objdto.BkTo = BlockTo
             objdto.Remark = Remark.Trim
-            objdto.UserCode = Users.Trim
+            objdto.UserCode = System.Web.HttpContext.Current.Session("UserCode").ToString.Trim
 
             Dim objVacant As Object = New Object
             objVacant = New TheaterBLL().GetTheaterVecantDetails(tableid, BlockFrom, BlockTo, Oldslno, PatientNo)

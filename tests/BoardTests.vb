@@ -8,7 +8,8 @@ Public Class BoardTests
         Dim db As New Site()
         Dim slno As Integer = db.Book("TA1", Site.Today, 9.5, 11)
         Dim other As Integer = db.Book("TA4", Site.Today, 8, 9)
-        db.Block("TA2", Site.Today, 13, 14, "Deep clean")
+        db.Block("TA2", Site.Today, 13, 14, "Deep clean <after infection>")
+        Site.Exec("UPDATE patient SET ptc_ptfullname = 'Test O''Neil' WHERE pt_no = 'TP1'; UPDATE theatre_booking SET th_remark = 'X-rays <A&E>' WHERE tb_slno = @slno", "slno", slno)
         Using client = Site.SignIn()
             Dim board As String = Site.Board(client, Site.DayText(Site.Today))
             Assert.StartsWith("<div id='OuterBookingDiv'", board)
@@ -18,7 +19,9 @@ Public Class BoardTests
             ' 9:30 for 1.5 hours: margin 9.5 * 4.165 and width 1.5 * 4.165, in percent.
             Assert.Contains("style='margin-left:39.6%;width:6.2%' data-tbslno=" & slno & " ", Site.TableRow(board, "TA1"))
             Assert.Contains("style='margin-left:54.1%;width:4.2%' data-blkslno=", Site.TableRow(board, "TA2"))
-            Assert.Contains("Deep clean", Site.TableRow(board, "TA2"))
+            Assert.Contains(">Deep clean &lt;after infection&gt;</span>", Site.TableRow(board, "TA2"))
+            Assert.Contains("title='Test O&#39;Neil'>Test O&#39;Neil</span>", Site.TableRow(board, "TA1"))
+            Assert.Contains("title='X-rays &lt;A&amp;E&gt;'>X-rays &lt;A&amp;E&gt;</div>", Site.TableRow(board, "TA1"))
             Assert.Null(Site.TableRow(board, "TA4"))
 
             board = Site.Board(client, Site.DayText(Site.Today), "Y")

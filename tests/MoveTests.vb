@@ -5,15 +5,19 @@ Public Class MoveTests
 
     Private Shared Function Paste(client As Net.Http.HttpClient, at As String, table As String, theatre As String, slno As Integer, ptNo As String) As String
         Return Site.CallMethod(client, "PasteBooking", New With {.SchDate = Site.DayText(Site.Today) & " " & at, .tableid = table, .Theatre = theatre,
-                                                                 .Oldslno = slno.ToString, .PatientNo = ptNo, .Remark = "moved by test", .Users = "TU"})
+                                                                 .Oldslno = slno.ToString, .PatientNo = ptNo, .Remark = "moved by test", .Users = "XX"})
     End Function
 
     <Fact>
     Public Sub CancellingTakesTheBookingOffTheBoard()
         Dim db As New Site()
         Dim slno As Integer = db.Book("TA1", Site.Today, 8, 9)
+        Using anonymous As New Net.Http.HttpClient With {.BaseAddress = New Uri(Site.BaseUrl)}
+            Assert.Equal("Session Expired.", Site.CallMethod(anonymous, "CancelBooking", New With {.BookSlno = slno.ToString, .Remark = "", .User = "TU"}))
+        End Using
         Using client = Site.SignIn()
-            Assert.Equal("Success", Site.CallMethod(client, "CancelBooking", New With {.BookSlno = slno.ToString, .Remark = "patient unwell", .User = "TU"}))
+            Assert.Equal("Success", Site.CallMethod(client, "CancelBooking", New With {.BookSlno = slno.ToString, .Remark = "patient unwell", .User = "XX"}))
+            Assert.Equal("TU", Site.ExecValue("SELECT tbc_cancelledby FROM theatre_booking WHERE tb_slno = @slno", "slno", slno))
             Assert.Null(Site.BookingDiv(Site.Board(client, Site.DayText(Site.Today)), slno))
             Assert.Equal("Failure", Site.CallMethod(client, "CancelBooking", New With {.BookSlno = "999999", .Remark = "", .User = "TU"}))
         End Using
@@ -30,6 +34,8 @@ Public Class MoveTests
             ' 14:00 for 1.5 hours
             Assert.Contains("style='margin-left:58.3%;width:6.2%' data-tbslno=" & slno & " ", Site.TableRow(board, "TA3"))
             Assert.Contains("02:00 PM - 03:30 PM", Site.TableRow(board, "TA3"))
+            ' The mover is the signed-in user, whatever the call names.
+            Assert.Equal("TU", Site.ExecValue("SELECT tbc_movedby FROM theatre_booking WHERE tb_slno = @slno", "slno", slno))
         End Using
     End Sub
 
