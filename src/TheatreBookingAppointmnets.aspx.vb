@@ -360,9 +360,9 @@ Partial Class Theatre_TheatreBookingAppointmnets
                                 Dim surgDtls As String = ""
                                 surgDtls = objappo.GetMultipleSurName(dtrAppo("tb_slno"))
                                 Appoint.AppendLine("<span style='display:inline-block; color:red; margin-top: -2px;padding:2px;'><b>M</b></span>")
-                                Appoint.AppendLine("<div class='cssSurgeryName' style='white-space:nowrap;width:auto;overflow:hidden;' title='" & surgDtls & "'>" & surgDtls & "</div>")
+                                Appoint.AppendLine("<div class='cssSurgeryName' style='white-space:nowrap;width:auto;overflow:hidden;' title='" & HttpUtility.HtmlEncode(surgDtls) & "'>" & HttpUtility.HtmlEncode(surgDtls) & "</div>")
                             Else
-                                Appoint.AppendLine("<div class='cssSurgeryName' style='white-space:nowrap;width:auto;overflow:hidden;' title='" & dtrAppo("SRC_DESC") & "'>" & dtrAppo("SRC_DESC") & "</div>")
+                                Appoint.AppendLine("<div class='cssSurgeryName' style='white-space:nowrap;width:auto;overflow:hidden;' title='" & HttpUtility.HtmlEncode(dtrAppo("SRC_DESC").ToString) & "'>" & HttpUtility.HtmlEncode(dtrAppo("SRC_DESC").ToString) & "</div>")
                             End If
 
                             Appoint.AppendLine("<div class='cssDate' style='white-space:nowrap;' title='" & New GenFunction().GetDateString(dtrAppo("TBD_DATE"), "hh:mm tt") & " - " & New GenFunction().GetDateString(dtrAppo("TBD_ENDDATE"), "hh:mm tt") & "'>" & New GenFunction().GetDateString(dtrAppo("TBD_DATE"), "hh:mm tt") & " - " & New GenFunction().GetDateString(dtrAppo("TBD_ENDDATE"), "hh:mm tt") & "</div>")

@@ -46,14 +46,14 @@ Public Class BoardTests
     <Fact>
     Public Sub TwoSurgeriesGiveTheMarkAndBothNames()
         Dim db As New Site()
-        Dim two As Integer = db.Book("TA1", Site.Today, 8, 9, surgeries:={"Hip replacement", "Skin graft"})
-        Dim one As Integer = db.Book("TA1", Site.Today, 10, 11, surgeries:={"Carpal tunnel release"})
+        Dim two As Integer = db.Book("TA1", Site.Today, 8, 9, surgeries:={"Hip replacement", "Baker's cyst excision"})
+        Dim one As Integer = db.Book("TA1", Site.Today, 10, 11, surgeries:={"Baker's cyst excision"})
         Using client = Site.SignIn()
             Dim board As String = Site.Board(client, Site.DayText(Site.Today))
             Assert.Contains("<b>M</b>", Site.BookingDiv(board, two))
-            Assert.Contains(">Hip replacement, Skin graft</div>", Site.BookingDiv(board, two))
+            Assert.Contains("title='Hip replacement, Baker&#39;s cyst excision'>Hip replacement, Baker&#39;s cyst excision</div>", Site.BookingDiv(board, two))
             Assert.DoesNotContain("<b>M</b>", Site.BookingDiv(board, one))
-            Assert.Contains(">Carpal tunnel release</div>", Site.BookingDiv(board, one))
+            Assert.Contains("title='Baker&#39;s cyst excision'>Baker&#39;s cyst excision</div>", Site.BookingDiv(board, one))
         End Using
     End Sub
 
