@@ -14,10 +14,6 @@ Partial Class Theatre_TheatreBookingAppointmnets
         Dim GenFun As New GenFunction
 
         Call GenFun.CheckSession()
-        Dim sUser As String = ""
-        Dim sIP As String = ""
-        Dim sMachine As String = ""
-        Dim sPageName As String = ""
 
         If Len(Session("UserCode")) <= 0 Then
             Response.Write("Session Expired.")
@@ -41,8 +37,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
             End If
 
         Catch ex As Exception
-            Dim GenFunc As New GenFunction
-            GenFunc.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            GenFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub
 
