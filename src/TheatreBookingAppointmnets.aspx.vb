@@ -146,7 +146,6 @@ Partial Class Theatre_TheatreBookingAppointmnets
                     Dim dtrBlocks As DataRow
                     Dim BlockFrom As Date
                     Dim BlockTo As Date
-                    Dim ExtFrom As Date
                     Dim DurationDay As Double
                     Dim CurDiff As Integer
                     Dim ExtDiff As Integer
@@ -162,8 +161,6 @@ Partial Class Theatre_TheatreBookingAppointmnets
                                 strClass = "cssBlock"
                             End If
                             ''/////////////////////////////////////////////////////////////
-                            Dim ModifiedDate = Date.Now.Date
-
                             BlockFrom = CurDate + New TimeSpan(0, 0, 0)
                             BlockTo = CurDate + New TimeSpan(23, 59, 59)
 
@@ -171,7 +168,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
                             CurDiff = DateTime.Compare(dtrBlocks("BLK_FROM"), BlockFrom)
 
                             '-----current day block------
-                            If DateTime.Compare(dtrBlocks("BLK_TO"), BlockTo) > 0 Then
+                            If ExtDiff > 0 Then
                                 'block sart date and end datetime comparision same day only
                                 width = DateDiff(DateInterval.Minute, dtrBlocks("BLK_FROM"), BlockTo) / 60
                                 DurationDay = width / 24
@@ -182,8 +179,6 @@ Partial Class Theatre_TheatreBookingAppointmnets
                                     width = 24
                                     strClass = strClass & " cssOverflow-left cssOverflow-right"
                                 Else
-                                    width = width
-
                                     strClass = strClass & " cssOverflow-right"
                                 End If
                                 ''//////////////////////////////////////end Datediff End Condition Only/////////////////////////////////////
@@ -252,7 +247,6 @@ Partial Class Theatre_TheatreBookingAppointmnets
                                     strClass = strClass & " cssPostOperative "
                             End Select
 
-                            ExtFrom = Date.Now.Date
                             BlockFrom = CurDate + New TimeSpan(0, 0, 0)
                             BlockTo = CurDate + New TimeSpan(23, 59, 59)
 
@@ -260,7 +254,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
                             CurDiff = DateTime.Compare(dtrAppo("TBD_DATE"), BlockFrom)
 
                             '-----current day appointment------
-                            If DateTime.Compare(dtrAppo("TBD_ENDDATE"), BlockTo) > 0 Then
+                            If ExtDiff > 0 Then
                                 'appointment sart date and end datetime comparision same day only
                                 width = DateDiff(DateInterval.Minute, dtrAppo("TBD_DATE"), BlockTo) / 60
                                 DurationDay = width / 24
@@ -271,8 +265,6 @@ Partial Class Theatre_TheatreBookingAppointmnets
                                     width = 24
                                     strClass = strClass & " cssOverflow-left cssOverflow-right"
                                 Else
-                                    width = width
-
                                     strClass = strClass & " cssOverflow-right"
                                 End If
                                 ''//////////////////////////////////////end Datediff End Condition Only/////////////////////////////////////
