@@ -216,10 +216,10 @@ Partial Class Theatre_TheatreBookingAppointmnets
                     ''########### appointment Code
                     ''-2-------------------------Appointment Code------------------------------------
                     Dim dtrAppo As DataRow
-                    Dim dr1() As DataRow = dtAppo.Select(filteExp)
+                    Dim drAppo() As DataRow = dtAppo.Select(filteExp)
 
-                    If dr1.Count() > 0 Then ''has appointment data
-                        For Each dtrAppo In dr1
+                    If drAppo.Count() > 0 Then ''has appointment data
+                        For Each dtrAppo In drAppo
 
                             If CurDate < Date.Now.Date.AddDays(-AppointmentEditBackDays) Then
                                 strClass = "NewApp NoApp"
