@@ -430,8 +430,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
             objdto.Remark = Remark.Trim
             objdto.UserCode = System.Web.HttpContext.Current.Session("UserCode").ToString.Trim
 
-            Dim objVacant As Object = New Object
-            objVacant = New TheaterBLL().GetTheaterVecantDetails(tableid, BlockFrom, BlockTo, Oldslno, PatientNo)
+            Dim objVacant As Object = New TheaterBLL().GetTheaterVecantDetails(tableid, BlockFrom, BlockTo, Oldslno, PatientNo)
             If TypeOf objVacant Is String Then
                 Return objVacant
             End If
@@ -465,8 +464,7 @@ Partial Class Theatre_TheatreBookingAppointmnets
         Dim GenFunction As New GenFunction
         Dim CurDate As Date
         GenFunction.ConvertToDate(SchDate, CurDate, "dd/MM/yyyy hh:mm tt")
-        Dim obj As New Object
-        obj = New TheaterBLL().CheckDuplicateResourcesAvailability(CurDate, OldTbslno, System.Web.HttpContext.Current.Session("HoCode"))
+        Dim obj As Object = New TheaterBLL().CheckDuplicateResourcesAvailability(CurDate, OldTbslno, System.Web.HttpContext.Current.Session("HoCode"))
         If TypeOf obj Is Boolean Then
             If CBool(obj) = True Then
                 Return "Success"
